@@ -11,7 +11,11 @@ Imports Microsoft.Data.SqlClient
 
 Module Program
 
-    Dim configFilePath As String = Application.StartupPath & "config.json"
+    Sub Main()
+        Run()
+    End Sub
+
+    Dim configFilePath As String = Path.Combine(Application.StartupPath, "config.json")
     Dim urlApi As String = "http://api.example:777"
     Dim tipoDB As String = ""
 
@@ -32,6 +36,7 @@ Module Program
     Function LerTokenDoArquivo() As String
         Dim json As String = File.ReadAllText(configFilePath)
         Dim retorno As Dictionary(Of String, String) = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(json)
+        If retorno.ContainsKey("url_api") Then urlApi = retorno("url_api")
         Return retorno("token")
     End Function
 
@@ -58,6 +63,7 @@ Module Program
         Using connection As New OracleConnection(stringConexaoOracle)
             connection.Open()
             AdicionarLog("Conexão com Oracle estabelecida.")
+            LerPedidos(connection, dados("prefixo_tabelas"))
             LerNotas(connection, dados("prefixo_tabelas"))
 
         End Using
