@@ -213,7 +213,7 @@ Module Program
                     item.data_entrega = CDate(reader("data_entrega"))
                 End If
 
-                pedido.itens.Add(item)
+                If Not IsDBNull(reader("identificador_item_pedido")) Then pedido.itens.Add(item)
                 If pedidos.ContainsKey(pedido.identificador_do_pedido) Then
                     pedidos(pedido.identificador_do_pedido) = pedido
                 Else
@@ -323,7 +323,7 @@ Module Program
                     .identificador_item_pedido = reader("identificador_item_pedido")?.ToString()
                 }
 
-                nota.itens.Add(item)
+                If Not IsDBNull(reader("identificador_item_nota")) Then nota.itens.Add(item)
                 If notas.ContainsKey(nota.identificador_da_nota) Then
                     notas(nota.identificador_da_nota) = nota ' Atualiza a nota existente no dicionário com o item
                 Else

@@ -84,6 +84,9 @@ Public Class ClienteTests
         Assert.Equal(Enumerable.Range(1, 51).Select(Function(n) $"H{n}:").OrderBy(Function(s) s), pedidos)
         Assert.Equal(2, Lotes("pedidos", "sem-filtro").Length)
         Assert.Equal({"HOJE:"}, Recebido("notas", "sem-filtro", "identificador_da_nota", "identificador_item_nota"))
+        ' These orders and invoices have no items: the left join's empty row is no item.
+        Assert.All(Lotes("pedidos", "sem-filtro").Concat(Lotes("notas", "sem-filtro")).SelectMany(Function(f) JArray.Parse(File.ReadAllText(f))),
+                   Sub(o) Assert.Empty(o("itens")))
     End Sub
 
     <Theory>
