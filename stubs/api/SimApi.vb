@@ -19,16 +19,16 @@ Public Module SimApi
         Dim lotes = 0
         Do
             Dim contexto = listener.GetContext()
-            Dim pedido = contexto.Request
-            Dim partes = pedido.Url.AbsolutePath.Trim("/"c).Split("/"c)
-            Dim token = If(pedido.HttpMethod = "GET" AndAlso partes.Length = 3, partes(2), pedido.QueryString("token"))
+            Dim requisicao = contexto.Request
+            Dim partes = requisicao.Url.AbsolutePath.Trim("/"c).Split("/"c)
+            Dim token = If(requisicao.HttpMethod = "GET" AndAlso partes.Length = 3, partes(2), requisicao.QueryString("token"))
             Dim resposta = ""
             If token Is Nothing OrElse Not tokens.ContainsKey(token) Then
                 contexto.Response.StatusCode = 401
-            ElseIf pedido.HttpMethod = "GET" AndAlso partes(1) = "Config" Then
+            ElseIf requisicao.HttpMethod = "GET" AndAlso partes(1) = "Config" Then
                 resposta = tokens(token).ToString()
-            ElseIf pedido.HttpMethod = "POST" AndAlso partes.Length = 2 AndAlso (partes(1) = "pedidos" OrElse partes(1) = "notas") Then
-                Dim corpo = New StreamReader(pedido.InputStream).ReadToEnd()
+            ElseIf requisicao.HttpMethod = "POST" AndAlso partes.Length = 2 AndAlso (partes(1) = "pedidos" OrElse partes(1) = "notas") Then
+                Dim corpo = New StreamReader(requisicao.InputStream).ReadToEnd()
                 Dim lote = JArray.Parse(corpo)
                 Dim campo = If(partes(1) = "pedidos", "identificador_do_pedido", "identificador_da_nota")
                 lotes += 1
