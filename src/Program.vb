@@ -429,7 +429,6 @@ Module Program
     End Sub
 
     Async Function ObterDadosConexaoDaAPI(token As String) As Task(Of Dictionary(Of String, String))
-        Dim dadosRetorno As Dictionary(Of String, String)
         Dim jsonResposta As String
 
         AdicionarLog("Criando client")
@@ -451,9 +450,7 @@ Module Program
                     ' Atribui o retorno ao Dictionary
                     AdicionarLog("Dados retornados com sucesso.")
 
-                    dadosRetorno = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(jsonResposta)
-
-                    Return dadosRetorno
+                    Return JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(jsonResposta)
 
                 Else
                     AdicionarLog("Erro ao chamar a API: " & retorno.StatusCode)
